@@ -1,0 +1,45 @@
+Imports Microsoft.VisualBasic.DateAndTime
+''' <summary>
+''' Sliding-window counter that reports when too many events occur within a set number of seconds.
+''' </summary>
+Public Class ErrorStopper
+
+    Private nb_events As Integer = 0
+    Private nb_seconds As Integer = 0
+    Private myStack As ArrayList
+	''' <summary>
+	''' Records one event and returns False once nb_events or more fall within the last nb_seconds.
+	''' </summary>
+	Public Function insert() As Boolean
+		Dim sinsert As Boolean = True
+		Dim ddate As Date = New Date
+		Dim i As Integer
+		Dim dnow As Date
+		ddate = Now
+		myStack.Add(ddate)
+		i = myStack.Count
+		While i > 0
+			dnow = myStack.Item(0)
+			If DateAdd(DateInterval.Second, nb_seconds, dnow) < Now Then
+				myStack.RemoveAt(0)
+			End If
+			i = i - 1
+		End While
+		If myStack.Count >= nb_events Then
+			sinsert = False
+		End If
+		Return sinsert
+	End Function
+
+
+    ''' <summary>
+    ''' Must be called before insert, which needs myStack.
+    ''' </summary>
+    Public Sub Initialize(numberOfEvents As Integer, periodInSeconds As Integer)
+        nb_events = numberOfEvents
+        nb_seconds = periodInSeconds
+        myStack = New ArrayList
+    End Sub
+
+
+End Class
