@@ -273,14 +273,14 @@ Module DBHandling
                     rws("BEBERAL") = _rs._ResultContent._partnerNat._beruf
                     ' "00.00.0000" counts as "no birth date", just like "", so the column keeps
                     ' its stored value on update and stays unset on insert.
-                    If (_rs._ResultContent._partnerNat.__DMGEB00 <> "") And (_rs._ResultContent._partnerNat.__DMGEB00 <> "00.00.0000") Then rws("DMGEB00") = _rs._ResultContent._partnerNat.__DMGEB00
+                    If (_rs._ResultContent._partnerNat.BirthDate <> "") And (_rs._ResultContent._partnerNat.BirthDate <> "00.00.0000") Then rws("DMGEB00") = _rs._ResultContent._partnerNat.BirthDate
 
                     rws("NRSEX00") = _rs._ResultContent._partnerNat._sex
                     rws("SAREC00") = _rs._ResultContent._partnerNat.__SAREC00
 
                     rws("NRABE00") = 0
                     rws("NRVRN00") = 9999
-                    rws("DMGEBJJ") = _rs._ResultContent._partnerNat.__DMGEBJJ
+                    rws("DMGEBJJ") = _rs._ResultContent._partnerNat.BirthYear
                     rws("DMTODJJ") = 0
                     rws("BEGEB00") = ""
                     rws("BEBGO00") = ""
@@ -308,7 +308,7 @@ Module DBHandling
                     '<> "00.00.0000" hinzugefügt, weil Daten in diesem Format von ADM kommen
                     If _rs._ResultContent._partnerNat._beruf <> "" Then ds2.Tables(0).Rows(0)("BEBERAL") = _rs._ResultContent._partnerNat._beruf
                     ' Same birth-date rule as on insert.
-                    If (_rs._ResultContent._partnerNat.__DMGEB00 <> "") And (_rs._ResultContent._partnerNat.__DMGEB00 <> "00.00.0000") Then ds2.Tables(0).Rows(0)("DMGEB00") = _rs._ResultContent._partnerNat.__DMGEB00
+                    If (_rs._ResultContent._partnerNat.BirthDate <> "") And (_rs._ResultContent._partnerNat.BirthDate <> "00.00.0000") Then ds2.Tables(0).Rows(0)("DMGEB00") = _rs._ResultContent._partnerNat.BirthDate
                     ' Gender and status overwrite the stored values only when supplied.
                     If _rs._ResultContent._partnerNat._sex <> "" Then ds2.Tables(0).Rows(0)("NRSEX00") = _rs._ResultContent._partnerNat._sex
                     If _rs._ResultContent._partnerNat.__SAREC00 <> "" Then ds2.Tables(0).Rows(0)("SAREC00") = _rs._ResultContent._partnerNat.__SAREC00
@@ -1079,8 +1079,8 @@ Module DBHandling
                     rws("nrpar00") = _rs._ResultContent._partnerJur._partnerNummer
                     ' Founding date, founding year and industry are set on insert only when
                     ' supplied. Absent values stay unset instead of being written as "".
-                    If _rs._ResultContent._partnerJur.__DMGRD00 <> "" Then rws("DMGRD00") = _rs._ResultContent._partnerJur.__DMGRD00
-                    If _rs._ResultContent._partnerJur.__DMGRDJJ <> "" Then rws("DMGRDJJ") = _rs._ResultContent._partnerJur.__DMGRDJJ
+                    If _rs._ResultContent._partnerJur.RegistrationDate <> "" Then rws("DMGRD00") = _rs._ResultContent._partnerJur.RegistrationDate
+                    If _rs._ResultContent._partnerJur.RegistrationYear <> "" Then rws("DMGRDJJ") = _rs._ResultContent._partnerJur.RegistrationYear
                     If _rs._ResultContent._partnerJur._branche <> "" Then rws("CDNOG01") = _rs._ResultContent._partnerJur._branche
 
                     rws("SAREC00") = _rs._ResultContent._partnerJur.__SAREC00
@@ -1107,8 +1107,8 @@ Module DBHandling
                 Else
 
                     'Daten identisch ? --> Wenn nein: update
-                    If _rs._ResultContent._partnerJur.__DMGRD00 <> "" Then ds2.Tables(0).Rows(0)("DMGRD00") = _rs._ResultContent._partnerJur.__DMGRD00
-                    If _rs._ResultContent._partnerJur.__DMGRDJJ <> "" Then ds2.Tables(0).Rows(0)("DMGRDJJ") = _rs._ResultContent._partnerJur.__DMGRDJJ
+                    If _rs._ResultContent._partnerJur.RegistrationDate <> "" Then ds2.Tables(0).Rows(0)("DMGRD00") = _rs._ResultContent._partnerJur.RegistrationDate
+                    If _rs._ResultContent._partnerJur.RegistrationYear <> "" Then ds2.Tables(0).Rows(0)("DMGRDJJ") = _rs._ResultContent._partnerJur.RegistrationYear
                     If _rs._ResultContent._partnerJur.__SAREC00 <> "" Then ds2.Tables(0).Rows(0)("SAREC00") = _rs._ResultContent._partnerJur.__SAREC00
                     If _rs._ResultContent._partnerJur._branche <> "" Then ds2.Tables(0).Rows(0)("CDNOG01") = _rs._ResultContent._partnerJur._branche
 
@@ -1175,8 +1175,8 @@ Module DBHandling
                     rws("SAINT00") = ""
                     ' Prefixing "" turns Nothing into "", and Left keeps at most 255 characters,
                     ' the second line in upper case.
-                    rws("BKPARSQ") = "" & Left(_rs._ResultContent._partnerNat._kurzname, 255) ' auf 255 Zeichen gekürzt
-                    rws("CDPARSQ") = "" & Left(UCase(_rs._ResultContent._partnerNat._kurzname), 255) ' auf 255 Zeichen gekürzt
+                    rws("BKPARSQ") = "" & Left(_rs._ResultContent._partnerJur._kurzname, 255) ' auf 255 Zeichen gekürzt
+                    rws("CDPARSQ") = "" & Left(UCase(_rs._ResultContent._partnerJur._kurzname), 255) ' auf 255 Zeichen gekürzt
                     rws("SAKTRNA") = 5
 
 

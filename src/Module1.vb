@@ -10,6 +10,7 @@ Module Module1
     ''' </summary>
     Private WithEvents tmrQueuePolling As New System.Timers.Timer(2000)
     Dim myStopper As ErrorStopper
+    Private ReadOnly fileEventLock As New Object
 
 Sub Main()
 
@@ -59,6 +60,9 @@ Sub Main()
 				tmrQueuePolling.Enabled = False
 			End If
 
+			' The process, and with it the watcher, stays up until the program is stopped.
+			Thread.Sleep(Timeout.Infinite)
+
 		Catch ex As System.Exception
 			MsgBox(ex.Message)
 		End Try
@@ -73,6 +77,9 @@ Sub Main()
         Dim baseFileName As String
 		Dim valid As Boolean
 		
+        ' Mono raises the watcher's events on several threads at once; one file event is handled at
+        ' a time, so that two handlers do not import the same files side by side.
+        SyncLock fileEventLock
         Try
             'Pausieren
             Thread.Sleep(2000)
@@ -112,6 +119,7 @@ Sub Main()
 
         Catch ex As System.Exception
         End Try
+        End SyncLock
 
     End Sub
 ''' <summary>
