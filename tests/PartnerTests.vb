@@ -5,15 +5,9 @@ Imports Xunit
 ''' </summary>
 Public Class PartnerTests
 
-    Private Shared Function Import(record As XElement) As String
-        Using program As New RunningProgram()
-            Return program.Start(RunningProgram.Record(record))
-        End Using
-    End Function
-
     <Fact>
     Public Sub PrivateCustomerIsWrittenToAllItsTables()
-        Assert.Equal(".xml", Import(<partnerNat>
+        Assert.Equal(".xml", RunningProgram.Import(<partnerNat>
                                         <partnerNummer>3001</partnerNummer>
                                         <status>A</status>
                                         <name>Muster</name>
@@ -50,7 +44,7 @@ Public Class PartnerTests
 
     <Fact>
     Public Sub CorporateCustomerIsWrittenToAllItsTables()
-        Assert.Equal(".xml", Import(<partnerJur>
+        Assert.Equal(".xml", RunningProgram.Import(<partnerJur>
                                         <partnerNummer>4001</partnerNummer>
                                         <status>A</status>
                                         <name>Muster AG</name>
@@ -90,25 +84,25 @@ Public Class PartnerTests
 
     <Fact>
     Public Sub ClosedPartnerGoesOnlyThroughTheProcedure()
-        Import(Status(5001, "A", ""))
-        Assert.Equal(".xml", Import(Status(5001, "S", "")))
+        RunningProgram.Import(Status(5001, "A", ""))
+        Assert.Equal(".xml", RunningProgram.Import(Status(5001, "S", "")))
         Assert.True(CBool(RunningProgram.Row("partner", 5001)("saldiert")))
         Assert.Equal(2, RunningProgram.Row("etparn", 5001)("sarec00"))
     End Sub
 
     <Fact>
     Public Sub ClosingWaitsForTheExpiryDate()
-        Import(Status(5002, "S", "20000101"))
+        RunningProgram.Import(Status(5002, "S", "20000101"))
         Assert.Null(RunningProgram.Row("etparn", 5002))
-        Import(Status(5003, "S", "20991231"))
+        RunningProgram.Import(Status(5003, "S", "20991231"))
         Assert.Equal(7, RunningProgram.Row("etparn", 5003)("sarec00"))
         Assert.Equal(New Date(2099, 12, 31), RunningProgram.Row("partner", 5003)("validto"))
     End Sub
 
     <Fact>
     Public Sub SubstituteAdvisorKeepsTheStoredOne()
-        Import(<partnerNat><partnerNummer>3101</partnerNummer><status>A</status><betreuerId>42</betreuerId></partnerNat>)
-        Import(<partnerNat><partnerNummer>3101</partnerNummer><status>A</status></partnerNat>)
+        RunningProgram.Import(<partnerNat><partnerNummer>3101</partnerNummer><status>A</status><betreuerId>42</betreuerId></partnerNat>)
+        RunningProgram.Import(<partnerNat><partnerNummer>3101</partnerNummer><status>A</status></partnerNat>)
         Assert.Equal(42, RunningProgram.Row("edoka_etbez0", 3101)("nrbeu01"))
     End Sub
 

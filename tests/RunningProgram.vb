@@ -97,6 +97,15 @@ Friend Class RunningProgram
     End Sub
 
     ''' <summary>
+    ''' Runs the program once on a record that holds the part, and returns what became of it.
+    ''' </summary>
+    Public Shared Function Import(part As XElement) As String
+        Using program As New RunningProgram()
+            Return program.Start(Record(part))
+        End Using
+    End Function
+
+    ''' <summary>
     ''' A master-data record as the program receives it, with a header and the given part.
     ''' </summary>
     Public Shared Function Record(part As XElement) As XElement
