@@ -14,13 +14,6 @@ Namespace Global.System.Data.SqlClient
 
         Friend ReadOnly Inner As New NpgsqlConnection
 
-        Public Sub New()
-        End Sub
-
-        Public Sub New(connectionString As String)
-            Inner.ConnectionString = connectionString
-        End Sub
-
         Public Property ConnectionString As String
             Get
                 Return Inner.ConnectionString
@@ -108,7 +101,7 @@ Namespace Global.System.Data.SqlClient
         End Sub
 
         Public Sub New(selectCommandText As String, selectConnectionString As String)
-            Me.New(selectCommandText, New SqlConnection(selectConnectionString))
+            Me.New(selectCommandText, New SqlConnection With {.ConnectionString = selectConnectionString})
         End Sub
 
         Public Property SelectCommand As SqlCommand
