@@ -73,6 +73,7 @@ Namespace Global.System.Data.SqlClient
         Inherits NpgsqlParameter
 
         Public Sub New(parameterName As String, dbType As SqlDbType, size As Integer, direction As ParameterDirection, isNullable As Boolean, precision As Byte, scale As Byte, sourceColumn As String, sourceVersion As DataRowVersion, value As Object)
+            ' The PostgreSQL type follows the value (a string goes untyped, see SqlCommand).
             MyBase.New(parameterName, value)
             Me.Size = size
             Me.Direction = direction
