@@ -44,8 +44,9 @@ Friend Class RunningProgram
     End Property
 
     ''' <summary>
-    ''' Starts the program with the record (XML or any text), if any, already in the watch folder, and returns what
-    ''' became of it: ".xml" or ".err". Without a record it gives the program time to set up.
+    ''' Starts the program with the record (XML or any text), if any, already in the watch folder,
+    ''' and returns what became of it: ".xml" or ".err". Without a record it gives the program time
+    ''' to set up.
     ''' </summary>
     Public Function Start(Optional record As Object = Nothing) As String
         If record IsNot Nothing Then Write(record)
@@ -84,7 +85,7 @@ Friend Class RunningProgram
                 handled = names.Length
                 Return Path.GetExtension(names.Last())
             End If
-            If Directory.GetFiles(DebugDir).Length = 0 AndAlso Directory.GetFiles(Watchdir).Length = 0 Then Return ""
+            If names.Length = 0 AndAlso Directory.GetFiles(Watchdir).Length = 0 Then Return ""
             If Date.Now > deadline OrElse program.HasExited Then Throw New TimeoutException("the program did not handle the file")
             Thread.Sleep(100)
         Loop
