@@ -94,11 +94,12 @@ Module DBHandling
             'Parameter: 
             '@nrpar00 = Partnernummer as Int
             'saldiert den entsprechenden Partner
+            ' Declared before the Try, so that the Catch can release the connection.
+            Dim conSal As SqlConnection
             Try
 
                 ' Used only for the stored procedure.
                 Dim cmdSal As SqlCommand
-                Dim conSal As SqlConnection
 
                 cmdSal = New SqlCommand()
                 conSal = New SqlConnection()
@@ -133,6 +134,7 @@ Module DBHandling
                 ' The partner number is logged with the error text from Err.Description.
                 m_log.WriteEntry("PRIVETEC04: PartnerNat saldierung error (sp_saldierter_partner): PNR=" & _rs._ResultContent._partnerNat._partnerNummer & ", Msg:" & Err.Description, 3)
                 bReturn = False
+                If Not conSal Is Nothing Then conSal.Dispose()
             End Try
 
         Else
@@ -506,7 +508,7 @@ Module DBHandling
                     rws = dt.NewRow
 
                     ' A new advisor relation gets its key as the highest NRBEZ00 plus one.
-                    ' hlp_GetNewKey_etbez0 returns 0 on an empty table or any error.
+                    ' hlp_GetNewKey_etbez0 returns 0 on an empty table; any other error is caught below.
                     rws("NRBEZ00") = hlp_GetNewKey_etbez0()
                     rws("NRBEU01") = _rs._ResultContent._partnerNat._betreuerId
                     rws("NRVRN00") = 9999
@@ -635,6 +637,7 @@ Module DBHandling
                         Catch ex As Exception
                             m_log.WriteEntry("PRIVETEC04: DBHandling.partnerNat, Tabelle edoka_etmia0_data: " & ex.Message, 3)
                             bReturn = False
+                            If Not conM0 Is Nothing Then conM0.Dispose()
                         End Try
 
 
@@ -723,6 +726,7 @@ Module DBHandling
                 Catch ex As Exception
                     m_log.WriteEntry("PRIVETEC04: DBHandling.partnerNat, Tabelle etmia0: " & ex.Message, 3)
                     bReturn = False
+                    If Not conM0_0 Is Nothing Then conM0_0.Dispose()
                 End Try
                 ' Logged after the delete, whether or not it affected a row.
                 m_log.WriteEntry("PRIVETEC04: PartnerNat etmia0: " & _rs._ResultContent._partnerNat._partnerNummer & strType & " erfolgreich", 1)
@@ -763,6 +767,7 @@ Module DBHandling
                 Catch ex As Exception
                     m_log.WriteEntry("PRIVETEC04: DBHandling.partnerNat, Tabelle edoka_etmia0_data: " & ex.Message, 3)
                     bReturn = False
+                    If Not conM0 Is Nothing Then conM0.Dispose()
                 End Try
 
                 ' Logged after the status update, whether or not it affected a row.
@@ -825,10 +830,10 @@ Module DBHandling
                 End Try
             Else
 
+                ' Declared before the Try, so that the Catch can release the connection.
+                Dim conM0 As SqlConnection
                 Try
-                    ' Declared inside the Try, so it is visible only here.
                     Dim cmdM0 As SqlCommand
-                    Dim conM0 As SqlConnection
 
                     cmdM0 = New SqlCommand()
                     conM0 = New SqlConnection()
@@ -863,6 +868,7 @@ Module DBHandling
                 Catch ex As Exception
                     m_log.WriteEntry("PRIVETEC04: DBHandling.partnerNat, Tabelle edoka_etvip0_data: " & ex.Message, 3)
                     bReturn = False
+                    If Not conM0 Is Nothing Then conM0.Dispose()
                 End Try
 
 
@@ -931,11 +937,12 @@ Module DBHandling
             'Parameter: 
             '@nrpar00 = Partnernummer as Int
             'saldiert den entsprechenden Partner
+            ' Declared before the Try, so that the Catch can release the connection.
+            Dim conSal As SqlConnection
             Try
 
                 ' Used only for the stored procedure.
                 Dim cmdSal As SqlCommand
-                Dim conSal As SqlConnection
 
                 cmdSal = New SqlCommand()
                 conSal = New SqlConnection()
@@ -968,6 +975,7 @@ Module DBHandling
                 ' The partner number is logged with the error text from Err.Description.
                 m_log.WriteEntry("PRIVETEC04: PartnerJur saldierung error (sp_saldierter_partner): PNR=" & _rs._ResultContent._partnerJur._partnerNummer & ", Msg:" & Err.Description, 3)
                 bReturn = False
+                If Not conSal Is Nothing Then conSal.Dispose()
             End Try
 
             '______________________________________
@@ -1295,7 +1303,7 @@ Module DBHandling
                     rws = dt.NewRow
 
                     ' Same key rule as for private customers: highest NRBEZ00 plus one, or 0 on an
-                    ' empty table or error.
+                    ' empty table.
                     rws("NRBEZ00") = hlp_GetNewKey_etbez0()
                     rws("NRBEU01") = _rs._ResultContent._partnerJur._betreuerId
                     rws("NRVRN00") = 9999
@@ -1390,10 +1398,10 @@ Module DBHandling
                 End Try
             Else
 
+                ' Declared before the Try, so that the Catch can release the connection.
+                Dim conM0 As SqlConnection
                 Try
                     Dim cmdM0 As SqlCommand
-                    ' Declared inside the Try, so it is visible only here.
-                    Dim conM0 As SqlConnection
 
                     cmdM0 = New SqlCommand()
                     conM0 = New SqlConnection()
@@ -1426,6 +1434,7 @@ Module DBHandling
                 Catch ex As Exception
                     m_log.WriteEntry("PRIVETEC04: DBHandling.partnerJur, Tabelle edoka_etvip0_data: " & ex.Message, 3)
                     bReturn = False
+                    If Not conM0 Is Nothing Then conM0.Dispose()
                 End Try
 
             End If
@@ -2426,7 +2435,7 @@ Module DBHandling
                 dt = ds.Tables(0)
                 rw_new = dt.NewRow
                 ' A new account gets the highest NRVVG00 plus one. hlp_GetNewKey_vv returns 0 on
-                ' an empty table or any error.
+                ' an empty table; any other error is caught below.
                 rw_new("NRVVG00") = hlp_GetNewKey_vv()
 
                 If _rs._ResultContent._vv._ablaufDatum <> "" Then rw_new("validto") = _rs._ResultContent._vv._ablaufDatum
@@ -2666,17 +2675,17 @@ Module DBHandling
         Dim da As SqlDataAdapter
         Dim ds As DataSet
 
-        ' Stays 0 on any error.
+        ' Stays 0 on an empty table.
         Dim iReturn As Integer = 0
 
 
         ' Returns the highest stored key plus one, so a top key of 41 gives 42. An empty table has
-        ' no Rows(0), and that error, like any other, returns 0.
+        ' no Rows(0) and returns 0; any other error goes to the caller.
         sSQL = "SELECT TOP 1 NRBEZ00 + 1 AS NewRow FROM edoka_etbez0 Order By NRBEZ00 DESC"
         da = New SqlDataAdapter(sSQL, conn)
         ds = New DataSet
 
-        ' An error here returns 0.
+        ' Only an empty table returns 0 here.
         Try
             conn.ConnectionString = sConnectionString_edoka
             conn.Open()
@@ -2684,8 +2693,8 @@ Module DBHandling
             da.Fill(ds)
             ' The value comes from the database as NewRow. CInt turns it into the key returned.
             iReturn = CInt(ds.Tables(0).Rows(0).Item(0))
-        Catch ex As Exception
-            ' 0 also results when the table is empty.
+        Catch ex As IndexOutOfRangeException
+            ' An empty table has no Rows(0) and gives 0.
             iReturn = 0
         Finally
             ds = Nothing
@@ -2709,7 +2718,7 @@ Module DBHandling
         Dim da As SqlDataAdapter
         Dim ds As DataSet
 
-        ' Stays 0 on any error.
+        ' Stays 0 on an empty table.
         Dim iReturn As Integer = 0
 
 
@@ -2718,16 +2727,16 @@ Module DBHandling
         da = New SqlDataAdapter(sSQL, conn)
         ds = New DataSet
 
-        ' An error here returns 0.
+        ' Only an empty table returns 0 here.
         Try
             conn.ConnectionString = sConnectionString_edoka
             conn.Open()
             ' Reads at most one row.
             da.Fill(ds)
-            ' Same as hlp_GetNewKey_etbez0: an empty table or any error returns 0.
+            ' Same as hlp_GetNewKey_etbez0: an empty table returns 0.
             iReturn = CInt(ds.Tables(0).Rows(0).Item(0))
-        Catch ex As Exception
-            ' 0 also results when the table is empty.
+        Catch ex As IndexOutOfRangeException
+            ' An empty table has no Rows(0) and gives 0.
             iReturn = 0
         Finally
             ds = Nothing
@@ -3121,10 +3130,11 @@ Module DBHandling
         ' ------------------------------------------------------------------------------------------
         ' Schreibt die UID des Partners via dbo.sp_partneruid
         ' ------------------------------------------------------------------------------------------
+        ' Declared before the Try, so that the Catch can release the connection.
+        Dim con As SqlConnection
         Try
             ' Errors are only logged. Helper_UID has no effect on the callers' return value.
             Dim cmd As SqlCommand
-            Dim con As SqlConnection
             ' Created inside the Try, so any construction error is logged.
             cmd = New SqlCommand()
             con = New SqlConnection()
@@ -3155,6 +3165,7 @@ Module DBHandling
         Catch ex As Exception
             ' The log names the partner number so a failed UID write can be traced.
             m_log.WriteEntry("PRIVETEC04: Fehler in Helper_UID, PartnerNr: " & nrpar00.ToString & ", Error" & ex.Message, 3)
+            If Not con Is Nothing Then con.Dispose()
         End Try
 
     End Function

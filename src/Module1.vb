@@ -77,8 +77,8 @@ Sub Main()
         Dim baseFileName As String
 		Dim valid As Boolean
 		
-        ' Mono raises the watcher's events on several threads at once; one file event is handled at
-        ' a time, so that two handlers do not import the same files side by side.
+        ' Mono raises the watcher's events on several threads at once; one file event, or the
+        ' startup scan, is handled at a time, so that two never import the same files side by side.
         SyncLock fileEventLock
         Try
             'Pausieren
@@ -89,6 +89,8 @@ Sub Main()
             dl = New IO.DirectoryInfo(Params.Watchdir)
             myFiles = dl.GetFiles("*.xml")
             For Each fi In myFiles
+                ' A file that cannot be read, moved or deleted is logged, and the scan goes on.
+                Try
                 sr = New System.IO.StreamReader(fi.FullName)
                 eingabe = sr.ReadToEnd
                 sr.Close()
@@ -114,17 +116,20 @@ Sub Main()
                 Else
                     System.IO.File.Delete(fi.FullName)
                 End If
+                Catch ex As System.Exception
+                    m_log.WriteEntry("PRIVETEC04: OnFileEvent " & fi.Name & ": " & ex.Message, 3)
+                End Try
 
             Next
 
         Catch ex As System.Exception
+            m_log.WriteEntry("PRIVETEC04: OnFileEvent: " & ex.Message, 3)
         End Try
         End SyncLock
 
     End Sub
 ''' <summary>
-''' Handles files already present at startup the same way as OnFileEvent, but without the pause or a
-''' delete.
+''' Handles files already present at startup the same way as OnFileEvent, but without the pause.
 ''' </summary>
 Private Sub Files_Abfackeln()
 
@@ -136,11 +141,15 @@ Private Sub Files_Abfackeln()
         Dim baseFileName As String
 		Dim valid As Boolean
 
+        SyncLock fileEventLock
         Try
             dl = New IO.DirectoryInfo(Params.Watchdir)
             myFiles = dl.GetFiles("*.xml")
 
 			For Each fi In myFiles
+                ' A file that cannot be read, moved or deleted is logged, and the remaining files
+                ' are still processed.
+                Try
                 sr = New System.IO.StreamReader(fi.FullName)
                 eingabe = sr.ReadToEnd()
                 sr.Close()
@@ -159,17 +168,19 @@ Private Sub Files_Abfackeln()
                 End If
 
                 If Params.DebugMode Then
-                    ' A failed move is ignored so the remaining files are still processed.
-                    Try
-                        System.IO.File.Move(fi.FullName, Params.DebugDir + baseFileName + ct)
-                    Catch
-                    End Try
+                    System.IO.File.Move(fi.FullName, Params.DebugDir + baseFileName + ct)
+                Else
+                    System.IO.File.Delete(fi.FullName)
                 End If
+                Catch ex As System.Exception
+                    m_log.WriteEntry("PRIVETEC04: Files_Abfackeln " & fi.Name & ": " & ex.Message, 3)
+                End Try
 
             Next
         Catch ex As System.Exception
             MsgBox(ex.Message)
         End Try
+        End SyncLock
     End Sub
 
     ''' <summary>

@@ -870,9 +870,11 @@ Public Class Stammdaten
         If _ResultContent._hauptAdresse._versandfaehig = "" Then
             _ResultContent._hauptAdresse._versandfaehig = "Y"
         End If
+        _ResultContent._hauptAdresse._banklagernd = Transform_generic("cardone2CDBAL00", _ResultContent._hauptAdresse._banklagernd)
         _ResultContent._hauptAdresse._laenderCode = TransformLand(_ResultContent._hauptAdresse._laenderCode)
         _ResultContent._hauptAdresse._titelVorgestellt = Transform_title(_ResultContent._hauptAdresse._titelVorgestellt, "Vorgestellt")
         _ResultContent._hauptAdresse._titelZwischengestellt = Transform_title(_ResultContent._hauptAdresse._titelZwischengestellt, "Zwischengestellt")
+        _ResultContent._hauptAdresse._titelNachgestellt = Transform_title(_ResultContent._hauptAdresse._titelNachgestellt, "Nachgestellt")
 
         If _ResultContent._hauptAdresse._laenderCode = "" Then
             _ResultContent._hauptAdresse._laenderCode = 756

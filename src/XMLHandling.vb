@@ -125,8 +125,8 @@ Module XMLHandling
 
         Try
 
-            Dim xmlTextReader As New XmlTextReader(xmlImportFile.FullName)
-            Dim validatingReader As New XmlValidatingReader(xmlTextReader)
+            Using xmlTextReader As New XmlTextReader(xmlImportFile.FullName)
+            Using validatingReader As New XmlValidatingReader(xmlTextReader)
 
             AddHandler validatingReader.ValidationEventHandler, AddressOf ValidationCallback
 
@@ -143,6 +143,8 @@ Module XMLHandling
             xmlTextReader.Close()
 
             Return _validationSuccess
+            End Using
+            End Using
 
         Catch ex As Exception
             ' An exception, such as a read error, counts as invalid and is not logged.
@@ -156,8 +158,8 @@ Module XMLHandling
 
         Try
 
-            Dim xmlTextReader As New XmlTextReader(strData)
-            Dim validatingReader As New XmlValidatingReader(xmlTextReader)
+            Using xmlTextReader As New XmlTextReader(New StringReader(strData))
+            Using validatingReader As New XmlValidatingReader(xmlTextReader)
 
             AddHandler validatingReader.ValidationEventHandler, AddressOf ValidationCallback
 
@@ -172,6 +174,8 @@ Module XMLHandling
             xmlTextReader.Close()
 
             Return _validationSuccess
+            End Using
+            End Using
 
         Catch ex As Exception
             _validationSuccess = False

@@ -31,6 +31,7 @@ Public Class AddressTests
                    <ort>Zürich</ort>
                    <laenderCode>CH</laenderCode>
                    <versandfaehig>true</versandfaehig>
+                   <banklagernd>false</banklagernd>
                    <zeile1><%= zeile1 %></zeile1>
                    <zeile2>Bahnhofstrasse 1</zeile2>
                </hauptAdresse>
@@ -64,6 +65,7 @@ Public Class AddressTests
         Assert.Equal("Herr Dr. Hans Muster", partner("txadz011"))
         Assert.Equal("Herr Muster", partner("beban011"))
         Assert.Equal("Y", partner("savrs00"))
+        Assert.Equal("N", partner("cdbal00"))
         Assert.Equal("Hans Muster, Zürich", RunningProgram.Row("edoka_etpar0", 6001)("bkpar00"))
         Assert.Single(RunningProgram.Rows("SELECT * FROM dbo.avq_pnrmapping WHERE adressid = 'A-6001' AND nrpar00 = 6001"))
     End Sub

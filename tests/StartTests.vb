@@ -36,13 +36,48 @@ Public Class StartTests
     End Sub
 
     <Fact>
-    Public Sub FileCreatedWhileRunningIsDeletedOutsideDebugMode()
+    Public Sub FilesAreDeletedOutsideDebugMode()
         Using program As New RunningProgram(debugMode:=False)
-            program.Start()
+            program.Start(Partner(1203))
             program.Drop(Partner(1202))
             Assert.Empty(Directory.GetFiles(program.Watchdir))
             Assert.Empty(Directory.GetFiles(program.DebugDir))
             Assert.NotNull(RunningProgram.Row("partner", 1202))
+            Assert.NotNull(RunningProgram.Row("partner", 1203))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FileCreatedDuringTheStartupScanIsImportedOnce()
+        Using program As New RunningProgram()
+            For nummer = 1601 To 1640
+                File.WriteAllText(Path.Combine(program.Watchdir, nummer & ".xml"), Partner(nummer).ToString())
+            Next
+            program.Start(Partner(1600))
+            program.Drop(Partner(1641))
+            Dim deadline = Date.Now.AddSeconds(30)
+            Do While Directory.GetFiles(program.Watchdir).Length > 0 AndAlso Date.Now < deadline
+                Threading.Thread.Sleep(100)
+            Loop
+            Dim handled = Directory.GetFiles(program.DebugDir)
+            Assert.Equal(42, handled.Length)
+            Assert.All(handled, Sub(name) Assert.EndsWith(".xml", name))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FileThatCannotBeMovedDoesNotHoldUpTheOthers()
+        Using program As New RunningProgram()
+            Directory.Delete(program.DebugDir)
+            program.Start()
+            File.WriteAllText(Path.Combine(program.Watchdir, "a.xml"), Partner(1401).ToString())
+            File.WriteAllText(Path.Combine(program.Watchdir, "b.xml"), Partner(1402).ToString())
+            Dim deadline = Date.Now.AddSeconds(30)
+            Do Until RunningProgram.Row("partner", 1401) IsNot Nothing AndAlso RunningProgram.Row("partner", 1402) IsNot Nothing OrElse Date.Now > deadline
+                Threading.Thread.Sleep(100)
+            Loop
+            Assert.NotNull(RunningProgram.Row("partner", 1401))
+            Assert.NotNull(RunningProgram.Row("partner", 1402))
         End Using
     End Sub
 
