@@ -69,8 +69,21 @@ Friend Class RunningProgram
 
     Private handled As Integer
 
-    Private Sub Write(record As Object)
+    ''' <summary>
+    ''' Puts the record into the watch folder without waiting for the program.
+    ''' </summary>
+    Public Sub Write(record As Object)
         File.WriteAllText(Path.Combine(Watchdir, Guid.NewGuid().ToString() & ".xml"), record.ToString())
+    End Sub
+
+    ''' <summary>
+    ''' Waits until the condition holds, or 30 seconds have passed.
+    ''' </summary>
+    Public Shared Sub WaitUntil(condition As Func(Of Boolean))
+        Dim deadline = Date.Now.AddSeconds(30)
+        Do Until condition() OrElse Date.Now > deadline
+            Thread.Sleep(100)
+        Loop
     End Sub
 
     ''' <summary>

@@ -51,14 +51,11 @@ Public Class StartTests
     Public Sub FileCreatedDuringTheStartupScanIsImportedOnce()
         Using program As New RunningProgram()
             For nummer = 1601 To 1640
-                File.WriteAllText(Path.Combine(program.Watchdir, nummer & ".xml"), Partner(nummer).ToString())
+                program.Write(Partner(nummer))
             Next
             program.Start(Partner(1600))
             program.Drop(Partner(1641))
-            Dim deadline = Date.Now.AddSeconds(30)
-            Do While Directory.GetFiles(program.Watchdir).Length > 0 AndAlso Date.Now < deadline
-                Threading.Thread.Sleep(100)
-            Loop
+            RunningProgram.WaitUntil(Function() Directory.GetFiles(program.Watchdir).Length = 0)
             Dim handled = Directory.GetFiles(program.DebugDir)
             Assert.Equal(42, handled.Length)
             Assert.All(handled, Sub(name) Assert.EndsWith(".xml", name))
@@ -70,12 +67,9 @@ Public Class StartTests
         Using program As New RunningProgram()
             Directory.Delete(program.DebugDir)
             program.Start()
-            File.WriteAllText(Path.Combine(program.Watchdir, "a.xml"), Partner(1401).ToString())
-            File.WriteAllText(Path.Combine(program.Watchdir, "b.xml"), Partner(1402).ToString())
-            Dim deadline = Date.Now.AddSeconds(30)
-            Do Until RunningProgram.Row("partner", 1401) IsNot Nothing AndAlso RunningProgram.Row("partner", 1402) IsNot Nothing OrElse Date.Now > deadline
-                Threading.Thread.Sleep(100)
-            Loop
+            program.Write(Partner(1401))
+            program.Write(Partner(1402))
+            RunningProgram.WaitUntil(Function() RunningProgram.Row("partner", 1401) IsNot Nothing AndAlso RunningProgram.Row("partner", 1402) IsNot Nothing)
             Assert.NotNull(RunningProgram.Row("partner", 1401))
             Assert.NotNull(RunningProgram.Row("partner", 1402))
         End Using
