@@ -93,12 +93,14 @@ Friend Class RunningProgram
     Private Function WaitHandled() As String
         Dim deadline = Date.Now.AddSeconds(30)
         Do
+            ' The watch folder is read first: a file moved in between then shows in the debug folder.
+            Dim watchEmpty = Directory.GetFiles(Watchdir).Length = 0
             Dim names = Directory.GetFiles(DebugDir).OrderBy(Function(f) f).ToArray()
             If names.Length > handled Then
                 handled = names.Length
                 Return Path.GetExtension(names.Last())
             End If
-            If names.Length = 0 AndAlso Directory.GetFiles(Watchdir).Length = 0 Then Return ""
+            If names.Length = 0 AndAlso watchEmpty Then Return ""
             If Date.Now > deadline OrElse program.HasExited Then Throw New TimeoutException("the program did not handle the file")
             Thread.Sleep(100)
         Loop
