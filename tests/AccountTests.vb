@@ -1,7 +1,7 @@
 Imports Xunit
 
 ''' <summary>
-''' Job 8: accounts (vv) and E-Banking documents.
+''' Accounts (vv) and E-Banking documents.
 ''' </summary>
 Public Class AccountTests
 

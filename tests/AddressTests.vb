@@ -1,7 +1,7 @@
 Imports Xunit
 
 ''' <summary>
-''' Jobs 6 and 7: the main address and the mailing address of a partner.
+''' The main address and the mailing address of a partner.
 ''' </summary>
 Public Class AddressTests
 

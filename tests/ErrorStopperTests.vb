@@ -1,7 +1,7 @@
 Imports Xunit
 
 ''' <summary>
-''' Job 10: ErrorStopper.insert returns False once N events fall within T seconds.
+''' ErrorStopper.insert returns False once N events fall within T seconds.
 ''' </summary>
 Public Class ErrorStopperTests
 

@@ -1,7 +1,7 @@
 Imports Xunit
 
 ''' <summary>
-''' Jobs 3, 4 and 5: private and corporate customers, and closing a partner.
+''' Private and corporate customers, and closing a partner.
 ''' </summary>
 Public Class PartnerTests
 

@@ -2,7 +2,7 @@ Imports System.IO
 Imports Xunit
 
 ''' <summary>
-''' Jobs 1, 2 and 9: the start, files created while the program runs, and rejected files.
+''' The start, files created while the program runs, and rejected files.
 ''' </summary>
 Public Class StartTests
 
