@@ -132,7 +132,7 @@ Module DBHandling
 
             Catch ex As Exception
                 ' The partner number is logged with the error text from Err.Description.
-                m_log.WriteEntry("PRIVETEC04: PartnerNat saldierung error (sp_saldierter_partner): PNR=" & _rs._ResultContent._partnerNat._partnerNummer & ", Msg:" & Err.Description, 3)
+                m_log.WriteEntry("PRIVETEC04: PartnerNat saldierung error (sp_saldierter_partner): PNR=" & _rs._ResultContent._partnerNat._partnerNummer & ", Msg:" & Err.Description, gSeverityCodes.Error)
                 bReturn = False
                 If Not conSal Is Nothing Then conSal.Dispose()
             End Try
@@ -249,7 +249,7 @@ Module DBHandling
             Catch ex As Exception
                 ' Errors are logged by table name, so a partly updated partner can be traced table
                 ' by table.
-                m_log.WriteEntry("PRIVETEC04: DBHandling.partnerNat, Tabelle partner: " & ex.Message, 3)
+                m_log.WriteEntry("PRIVETEC04: DBHandling.partnerNat, Tabelle partner: " & ex.Message, gSeverityCodes.Error)
                 bReturn = False
             End Try
 
@@ -332,7 +332,7 @@ Module DBHandling
                 ds2.Clear()
                 m_log.WriteEntry("PRIVETEC04: PartnerNat etparn: " & _rs._ResultContent._partnerNat._partnerNummer & strType & " erfolgreich", 1)
             Catch ex As Exception
-                m_log.WriteEntry("PRIVETEC04: DBHandling.partnerNat, Tabelle etparn: " & ex.Message, 3)
+                m_log.WriteEntry("PRIVETEC04: DBHandling.partnerNat, Tabelle etparn: " & ex.Message, gSeverityCodes.Error)
                 bReturn = False
             End Try
 
@@ -425,7 +425,7 @@ Module DBHandling
                 ds3.Clear()
                 m_log.WriteEntry("PRIVETEC04: PartnerNat EtPar0: " & _rs._ResultContent._partnerNat._partnerNummer & strType & " erfolgreich", 1)
             Catch ex As Exception
-                m_log.WriteEntry("PRIVETEC04: DBHandling.partnerNat, Tabelle EtPar0: " & ex.Message, 3)
+                m_log.WriteEntry("PRIVETEC04: DBHandling.partnerNat, Tabelle EtPar0: " & ex.Message, gSeverityCodes.Error)
                 bReturn = False
             End Try
 
@@ -485,7 +485,7 @@ Module DBHandling
                 ds4.Clear()
                 m_log.WriteEntry("PRIVETEC04: PartnerNat partner_Hauptadresse: " & _rs._ResultContent._partnerNat._partnerNummer & strType & " erfolgreich", 1)
             Catch ex As Exception
-                m_log.WriteEntry("PRIVETEC04: DBHandling.partnerNat, Tabelle partner_Hauptadresse: " & ex.Message, 3)
+                m_log.WriteEntry("PRIVETEC04: DBHandling.partnerNat, Tabelle partner_Hauptadresse: " & ex.Message, gSeverityCodes.Error)
                 bReturn = False
             End Try
 
@@ -543,7 +543,7 @@ Module DBHandling
                 ds5.Clear()
                 m_log.WriteEntry("PRIVETEC04: PartnerNat edoka_etbez0: " & _rs._ResultContent._partnerNat._partnerNummer & strType & " erfolgreich", 1)
             Catch ex As Exception
-                m_log.WriteEntry("PRIVETEC04: DBHandling.partnerNat, Tabelle edoka_etbez0: " & ex.Message, 3)
+                m_log.WriteEntry("PRIVETEC04: DBHandling.partnerNat, Tabelle edoka_etbez0: " & ex.Message, gSeverityCodes.Error)
                 bReturn = False
             End Try
 
@@ -635,7 +635,7 @@ Module DBHandling
                             ' strType is set only when the status update ran without error.
                             strType = " update"
                         Catch ex As Exception
-                            m_log.WriteEntry("PRIVETEC04: DBHandling.partnerNat, Tabelle edoka_etmia0_data: " & ex.Message, 3)
+                            m_log.WriteEntry("PRIVETEC04: DBHandling.partnerNat, Tabelle edoka_etmia0_data: " & ex.Message, gSeverityCodes.Error)
                             bReturn = False
                             If Not conM0 Is Nothing Then conM0.Dispose()
                         End Try
@@ -644,7 +644,7 @@ Module DBHandling
                     End If
 
                 Catch ex As Exception
-                    m_log.WriteEntry("PRIVETEC04: DBHandling.partnerNat, Tabelle edoka_etmia0_data: " & ex.Message, 3)
+                    m_log.WriteEntry("PRIVETEC04: DBHandling.partnerNat, Tabelle edoka_etmia0_data: " & ex.Message, gSeverityCodes.Error)
                     bReturn = False
                 End Try
 
@@ -682,7 +682,7 @@ Module DBHandling
                         strType = " Überprüfung"
                     End If
                 Catch ex As Exception
-                    m_log.WriteEntry("PRIVETEC04: DBHandling.partnerNat, Tabelle etmia0: " & ex.Message, 3)
+                    m_log.WriteEntry("PRIVETEC04: DBHandling.partnerNat, Tabelle etmia0: " & ex.Message, gSeverityCodes.Error)
                     bReturn = False
                 End Try
                 ' Logged after the etmia0 step, whether or not it failed.
@@ -724,7 +724,7 @@ Module DBHandling
                     ' strType is set only when the delete ran without error.
                     strType = " delete"
                 Catch ex As Exception
-                    m_log.WriteEntry("PRIVETEC04: DBHandling.partnerNat, Tabelle etmia0: " & ex.Message, 3)
+                    m_log.WriteEntry("PRIVETEC04: DBHandling.partnerNat, Tabelle etmia0: " & ex.Message, gSeverityCodes.Error)
                     bReturn = False
                     If Not conM0_0 Is Nothing Then conM0_0.Dispose()
                 End Try
@@ -765,7 +765,7 @@ Module DBHandling
                     ' strType is set only when the status update ran without error.
                     strType = " update"
                 Catch ex As Exception
-                    m_log.WriteEntry("PRIVETEC04: DBHandling.partnerNat, Tabelle edoka_etmia0_data: " & ex.Message, 3)
+                    m_log.WriteEntry("PRIVETEC04: DBHandling.partnerNat, Tabelle edoka_etmia0_data: " & ex.Message, gSeverityCodes.Error)
                     bReturn = False
                     If Not conM0 Is Nothing Then conM0.Dispose()
                 End Try
@@ -825,7 +825,7 @@ Module DBHandling
                         strType = " Überprüfung"
                     End If
                 Catch ex As Exception
-                    m_log.WriteEntry("PRIVETEC04: DBHandling.partnerNat, Tabelle edoka_etvip0_data: " & ex.Message, 3)
+                    m_log.WriteEntry("PRIVETEC04: DBHandling.partnerNat, Tabelle edoka_etvip0_data: " & ex.Message, gSeverityCodes.Error)
                     bReturn = False
                 End Try
             Else
@@ -866,7 +866,7 @@ Module DBHandling
                     ' because the UPDATE cannot tell them apart.
                     strType = " inaktiv oder nicht vorhanden"
                 Catch ex As Exception
-                    m_log.WriteEntry("PRIVETEC04: DBHandling.partnerNat, Tabelle edoka_etvip0_data: " & ex.Message, 3)
+                    m_log.WriteEntry("PRIVETEC04: DBHandling.partnerNat, Tabelle edoka_etvip0_data: " & ex.Message, gSeverityCodes.Error)
                     bReturn = False
                     If Not conM0 Is Nothing Then conM0.Dispose()
                 End Try
@@ -973,7 +973,7 @@ Module DBHandling
 
             Catch ex As Exception
                 ' The partner number is logged with the error text from Err.Description.
-                m_log.WriteEntry("PRIVETEC04: PartnerJur saldierung error (sp_saldierter_partner): PNR=" & _rs._ResultContent._partnerJur._partnerNummer & ", Msg:" & Err.Description, 3)
+                m_log.WriteEntry("PRIVETEC04: PartnerJur saldierung error (sp_saldierter_partner): PNR=" & _rs._ResultContent._partnerJur._partnerNummer & ", Msg:" & Err.Description, gSeverityCodes.Error)
                 bReturn = False
                 If Not conSal Is Nothing Then conSal.Dispose()
             End Try
@@ -1062,7 +1062,7 @@ Module DBHandling
                 ds.Clear()
                 m_log.WriteEntry("PRIVETEC04: PartnerJur partner: " & _rs._ResultContent._partnerJur._partnerNummer & strType & " erfolgreich", 1)
             Catch ex As Exception
-                m_log.WriteEntry("PRIVETEC04: DBHandling.partnerJur, Tabelle partner: " & ex.Message, 3)
+                m_log.WriteEntry("PRIVETEC04: DBHandling.partnerJur, Tabelle partner: " & ex.Message, gSeverityCodes.Error)
                 bReturn = False
             End Try
 
@@ -1134,7 +1134,7 @@ Module DBHandling
                 ds2.Clear()
                 m_log.WriteEntry("PRIVETEC04: PartnerJur Etparu: " & _rs._ResultContent._partnerJur._partnerNummer & strType & " erfolgreich", 1)
             Catch ex As Exception
-                m_log.WriteEntry("PRIVETEC04: DBHandling.partnerJur, Tabelle Etparu: " & ex.Message, 3)
+                m_log.WriteEntry("PRIVETEC04: DBHandling.partnerJur, Tabelle Etparu: " & ex.Message, gSeverityCodes.Error)
                 bReturn = False
             End Try
 
@@ -1225,7 +1225,7 @@ Module DBHandling
                 ds3.Clear()
                 m_log.WriteEntry("PRIVETEC04: PartnerJur EtPar0: " & _rs._ResultContent._partnerJur._partnerNummer & strType & " erfolgreich", 1)
             Catch ex As Exception
-                m_log.WriteEntry("PRIVETEC04: DBHandling.partnerJur, Tabelle EtPar0: " & ex.Message, 3)
+                m_log.WriteEntry("PRIVETEC04: DBHandling.partnerJur, Tabelle EtPar0: " & ex.Message, gSeverityCodes.Error)
                 bReturn = False
             End Try
 
@@ -1280,7 +1280,7 @@ Module DBHandling
                 ds4.Clear()
                 m_log.WriteEntry("PRIVETEC04: PartnerJur partner_Hauptadresse: " & _rs._ResultContent._partnerJur._partnerNummer & strType & " erfolgreich", 1)
             Catch ex As Exception
-                m_log.WriteEntry("PRIVETEC04: DBHandling.partnerJur, Tabelle partner_Hauptadresse: " & ex.Message, 3)
+                m_log.WriteEntry("PRIVETEC04: DBHandling.partnerJur, Tabelle partner_Hauptadresse: " & ex.Message, gSeverityCodes.Error)
                 bReturn = False
             End Try
 
@@ -1338,7 +1338,7 @@ Module DBHandling
                 ds5.Clear()
                 m_log.WriteEntry("PRIVETEC04: PartnerJUR edoka_etbez0: " & _rs._ResultContent._partnerJur._partnerNummer & strType & " erfolgreich", 1)
             Catch ex As Exception
-                m_log.WriteEntry("PRIVETEC04: DBHandling.partnerJUR, Tabelle edoka_etbez0: " & ex.Message, 3)
+                m_log.WriteEntry("PRIVETEC04: DBHandling.partnerJUR, Tabelle edoka_etbez0: " & ex.Message, gSeverityCodes.Error)
                 bReturn = False
             End Try
 
@@ -1393,7 +1393,7 @@ Module DBHandling
                         strType = " Überprüfung"
                     End If
                 Catch ex As Exception
-                    m_log.WriteEntry("PRIVETEC04: DBHandling.partnerJur, Tabelle edoka_etvip0_data: " & ex.Message, 3)
+                    m_log.WriteEntry("PRIVETEC04: DBHandling.partnerJur, Tabelle edoka_etvip0_data: " & ex.Message, gSeverityCodes.Error)
                     bReturn = False
                 End Try
             Else
@@ -1432,7 +1432,7 @@ Module DBHandling
                     ' This log text covers both an existing row set to 7 and no row at all.
                     strType = " inaktiv oder nicht vorhanden"
                 Catch ex As Exception
-                    m_log.WriteEntry("PRIVETEC04: DBHandling.partnerJur, Tabelle edoka_etvip0_data: " & ex.Message, 3)
+                    m_log.WriteEntry("PRIVETEC04: DBHandling.partnerJur, Tabelle edoka_etvip0_data: " & ex.Message, gSeverityCodes.Error)
                     bReturn = False
                     If Not conM0 Is Nothing Then conM0.Dispose()
                 End Try
@@ -1501,7 +1501,7 @@ Module DBHandling
             If ds.Tables(0).Rows.Count < 1 Then
 
                 ' Kein Partner_hauptadresse vorhanden, kann auch durch den PRIVETEC11 import anfallen, wenn zum zeitpunkt der produktion der Partner Hauptadresse noch nicht existiert.
-                m_log.WriteEntry("PRIVETEC04: DBHandling.Hauptadresse , Partner " & _rs._ResultContent._hauptAdresse.__nrpar00 & " wurde noch nicht eröffnet", 3)
+                m_log.WriteEntry("PRIVETEC04: DBHandling.Hauptadresse , Partner " & _rs._ResultContent._hauptAdresse.__nrpar00 & " wurde noch nicht eröffnet", gSeverityCodes.Error)
                 ' Returns True with no main-address row, and skips the partner letterhead, etpar0
                 ' short name and AVQ_PnrMapping steps below. The main address is only written once
                 ' partnerNat or partnerJur has created the row.
@@ -1665,7 +1665,7 @@ Module DBHandling
         Catch ex As Exception
             ' Any error in the main-address step sets bReturn to False. The letterhead, short-name
             ' and mapping steps still run.
-            m_log.WriteEntry("PRIVETEC04: DBHandling.Hauptadresse , Tabelle Hauptadresse : " & ex.Message, 3)
+            m_log.WriteEntry("PRIVETEC04: DBHandling.Hauptadresse , Tabelle Hauptadresse : " & ex.Message, gSeverityCodes.Error)
             bReturn = False
         End Try
 
@@ -1862,13 +1862,13 @@ Module DBHandling
                 m_log.WriteEntry("PRIVETEC04: Hauptadresse Partner : " & _rs._ResultContent._hauptAdresse.__nrpar00 & strTyp & " erfolgreich (Fall " & strFall & ")", 1)
             Else
                 ' Logged at level 3, but bReturn stays True.
-                m_log.WriteEntry("PRIVETEC04: Hauptadresse Partner : Adresse Nr " & _rs._ResultContent._hauptAdresse.__nrpar00 & " nicht gefunden", 3)
+                m_log.WriteEntry("PRIVETEC04: Hauptadresse Partner : Adresse Nr " & _rs._ResultContent._hauptAdresse.__nrpar00 & " nicht gefunden", gSeverityCodes.Error)
             End If
 
         Catch ex As Exception
             ' Any error in the letterhead step sets bReturn to False. The short-name and mapping
             ' steps still run.
-            m_log.WriteEntry("PRIVETEC04: DBHandling.Hauptadresse , Tabelle Partner : " & ex.Message, 3)
+            m_log.WriteEntry("PRIVETEC04: DBHandling.Hauptadresse , Tabelle Partner : " & ex.Message, gSeverityCodes.Error)
             bReturn = False
         End Try
 
@@ -1913,7 +1913,7 @@ Module DBHandling
 
         Catch ex As Exception
             ' Any error in the short-name step sets bReturn to False. The mapping step still runs.
-            m_log.WriteEntry("PRIVETEC04: DBHandling.Hauptadresse , Tabelle edoka_etpar0 : " & ex.Message, 3)
+            m_log.WriteEntry("PRIVETEC04: DBHandling.Hauptadresse , Tabelle edoka_etpar0 : " & ex.Message, gSeverityCodes.Error)
             bReturn = False
         End Try
 
@@ -2012,7 +2012,7 @@ Module DBHandling
 
             Catch ex As Exception
                 ' Any error in the mapping step sets bReturn to False.
-                m_log.WriteEntry("PRIVETEC04: DBHandling.Hauptadresse, Tabelle AVQ_PnrMapping: " & ex.Message, 3)
+                m_log.WriteEntry("PRIVETEC04: DBHandling.Hauptadresse, Tabelle AVQ_PnrMapping: " & ex.Message, gSeverityCodes.Error)
                 bReturn = False
             End Try
 
@@ -2074,7 +2074,7 @@ Module DBHandling
 
                 ' The partner must already exist. With no row, the Update below has nothing to
                 ' write and the closing success entry is still written after this error.
-                m_log.WriteEntry("PRIVETEC04: VersandAdresse partner: Fehler, Partner: " & _rs._ResultContent._versandAdresse._objektRefNr & " - übergeordneter Partner existiert nicht", 3)
+                m_log.WriteEntry("PRIVETEC04: VersandAdresse partner: Fehler, Partner: " & _rs._ResultContent._versandAdresse._objektRefNr & " - übergeordneter Partner existiert nicht", gSeverityCodes.Error)
                 bReturn = False
 
             Else
@@ -2355,7 +2355,7 @@ Module DBHandling
             m_log.WriteEntry("PRIVETEC04: VersandAdresse partner: " & _rs._ResultContent._versandAdresse._objektRefNr & " " & strTyp & " erfolgreich", 1)
         Catch ex As Exception
             ' The log names the referenced partner number along with the error.
-            m_log.WriteEntry("PRIVETEC04: DBHandling.VersandAdresse, Tabelle partner: " & _rs._ResultContent._versandAdresse._objektRefNr & " Error: " & ex.Message, 3)
+            m_log.WriteEntry("PRIVETEC04: DBHandling.VersandAdresse, Tabelle partner: " & _rs._ResultContent._versandAdresse._objektRefNr & " Error: " & ex.Message, gSeverityCodes.Error)
             bReturn = False
         End Try
 
@@ -2481,7 +2481,7 @@ Module DBHandling
 
         Catch ex As Exception
             ' The error text names the vv table.
-            m_log.WriteEntry("PRIVETEC04: DBHandling.vv, Tabelle vv: " & ex.Message, 3)
+            m_log.WriteEntry("PRIVETEC04: DBHandling.vv, Tabelle vv: " & ex.Message, gSeverityCodes.Error)
             ' An error sets bReturn to False. The partner step still runs.
             bReturn = False
         End Try
@@ -2518,7 +2518,7 @@ Module DBHandling
             m_log.WriteEntry("PRIVETEC04: VV partner: " & _rs._ResultContent._vv._PartnerNummer & strTyp & " erfolgreich", 1)
         Catch ex As Exception
             ' The error text names the partner table.
-            m_log.WriteEntry("PRIVETEC04: DBHandling.vv, Tabelle partner: " & ex.Message, 3)
+            m_log.WriteEntry("PRIVETEC04: DBHandling.vv, Tabelle partner: " & ex.Message, gSeverityCodes.Error)
             ' An error in the partner step sets bReturn to False.
             bReturn = False
         End Try
@@ -2897,7 +2897,7 @@ Module DBHandling
             ' The error is logged at level 3, and an empty short name is returned instead of a
             ' partial one.
             strLog = "PRIVETEC04: DBHandling.hlp_GetKurzname() :" & " " & ex.Message
-            m_log.WriteEntry(strLog, 3)
+            m_log.WriteEntry(strLog, gSeverityCodes.Error)
             ' An empty short name is returned after an error.
             strReturn = ""
         Finally
@@ -2986,19 +2986,19 @@ Module DBHandling
                     ' The stored advisor is kept.
                     strReturn = CStr(ds.Tables(0).Rows(0).Item(0))
                     ' Logged at level 3 because the record came without an advisor.
-                    m_log.WriteEntry("PRIVETEC04: Fehler in Partner, keine BetreuerID es wird der vorhandene Betreuer weiterverwendet, PartnerNr: " & strPnr, 3)
+                    m_log.WriteEntry("PRIVETEC04: Fehler in Partner, keine BetreuerID es wird der vorhandene Betreuer weiterverwendet, PartnerNr: " & strPnr, gSeverityCodes.Error)
                 Else
                     ' Logged at level 3 because the record came without an advisor.
-                    m_log.WriteEntry("PRIVETEC04: Fehler in Partner, keine BetreuerID es wurde der Defaultbetreuer eingesetzt, PartnerNr: " & strPnr, 3)
+                    m_log.WriteEntry("PRIVETEC04: Fehler in Partner, keine BetreuerID es wurde der Defaultbetreuer eingesetzt, PartnerNr: " & strPnr, gSeverityCodes.Error)
                 End If
             Else
                 'Was not able to find an alternative
-                m_log.WriteEntry("PRIVETEC04: Fehler in Partner, keine BetreuerID es wurde der Defaultbetreuer eingesetzt, PartnerNr: " & strPnr, 3)
+                m_log.WriteEntry("PRIVETEC04: Fehler in Partner, keine BetreuerID es wurde der Defaultbetreuer eingesetzt, PartnerNr: " & strPnr, gSeverityCodes.Error)
             End If
 
         Catch ex As Exception
             ' The default advisor is used after an error.
-            m_log.WriteEntry("PRIVETEC04: Fehler in hlp_GetBetreuerID_Substitute, PartnerNr: " & strPnr & ", Error" & ex.Message, 3)
+            m_log.WriteEntry("PRIVETEC04: Fehler in hlp_GetBetreuerID_Substitute, PartnerNr: " & strPnr & ", Error" & ex.Message, gSeverityCodes.Error)
         Finally
             ds = Nothing
             da = Nothing
@@ -3164,7 +3164,7 @@ Module DBHandling
 
         Catch ex As Exception
             ' The log names the partner number so a failed UID write can be traced.
-            m_log.WriteEntry("PRIVETEC04: Fehler in Helper_UID, PartnerNr: " & nrpar00.ToString & ", Error" & ex.Message, 3)
+            m_log.WriteEntry("PRIVETEC04: Fehler in Helper_UID, PartnerNr: " & nrpar00.ToString & ", Error" & ex.Message, gSeverityCodes.Error)
             If Not con Is Nothing Then con.Dispose()
         End Try
 

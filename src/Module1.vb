@@ -117,13 +117,13 @@ Sub Main()
                     System.IO.File.Delete(fi.FullName)
                 End If
                 Catch ex As System.Exception
-                    m_log.WriteEntry("PRIVETEC04: OnFileEvent " & fi.Name & ": " & ex.Message, 3)
+                    m_log.WriteEntry("PRIVETEC04: OnFileEvent " & fi.Name & ": " & ex.Message, gSeverityCodes.Error)
                 End Try
 
             Next
 
         Catch ex As System.Exception
-            m_log.WriteEntry("PRIVETEC04: OnFileEvent: " & ex.Message, 3)
+            m_log.WriteEntry("PRIVETEC04: OnFileEvent: " & ex.Message, gSeverityCodes.Error)
         End Try
         End SyncLock
 
@@ -173,7 +173,7 @@ Private Sub Files_Abfackeln()
                     System.IO.File.Delete(fi.FullName)
                 End If
                 Catch ex As System.Exception
-                    m_log.WriteEntry("PRIVETEC04: Files_Abfackeln " & fi.Name & ": " & ex.Message, 3)
+                    m_log.WriteEntry("PRIVETEC04: Files_Abfackeln " & fi.Name & ": " & ex.Message, gSeverityCodes.Error)
                 End Try
 
             Next

@@ -559,7 +559,7 @@ Public Class Stammdaten
 
         Catch ex As Exception
             'Wenn XML nicht vorhanden 
-            m_log.WriteEntry(ex.Message, 3)
+            m_log.WriteEntry(ex.Message, gSeverityCodes.Error)
 
 
         End Try
@@ -595,7 +595,7 @@ Public Class Stammdaten
             Next
             Return s_av_titlecode
         Catch ex As Exception
-            m_log.WriteEntry("PRIVETEC04: Fehler Transform_title " & ex.Message & " - Code: " & s_av_code & " Titel Art: " & TitelArt, 3)
+            m_log.WriteEntry("PRIVETEC04: Fehler Transform_title " & ex.Message & " - Code: " & s_av_code & " Titel Art: " & TitelArt, gSeverityCodes.Error)
             Return "9"
         Finally
             ds.Dispose()
@@ -618,7 +618,7 @@ Public Class Stammdaten
             Next
             Return s_av_sex
         Catch ex As Exception
-            m_log.WriteEntry("PRIVETEC04: Fehler Transform_sex " & ex.Message & " - Code: " & s_av_code, 3)
+            m_log.WriteEntry("PRIVETEC04: Fehler Transform_sex " & ex.Message & " - Code: " & s_av_code, gSeverityCodes.Error)
             Return "9"
         Finally
             ds.Dispose()
@@ -646,7 +646,7 @@ Public Class Stammdaten
             Next
             Return s_returncode
         Catch ex As Exception
-            m_log.WriteEntry("PRIVETEC04: Fehler Transform_Generic " & ex.Message & " - Code: " & s_av_code & " - Field: " & field, 3)
+            m_log.WriteEntry("PRIVETEC04: Fehler Transform_Generic " & ex.Message & " - Code: " & s_av_code & " - Field: " & field, gSeverityCodes.Error)
             Return ""
         Finally
             ds.Dispose()
@@ -712,7 +712,7 @@ Public Class Stammdaten
             Return s_land
 
         Catch ex As Exception
-            m_log.WriteEntry("PRIVETEC04: Fehler TransformLand " & ex.Message & " - Code: " & inland, 3)
+            m_log.WriteEntry("PRIVETEC04: Fehler TransformLand " & ex.Message & " - Code: " & inland, gSeverityCodes.Error)
             Return "756"
         Finally
             conn_edoka.CloseConnection(True)
@@ -745,7 +745,7 @@ Public Class Stammdaten
             End If
         Catch ex As Exception
             s_nrpar00 = "0"
-            m_log.WriteEntry("PRIVETEC04: Stammdaten.Transform_PnrMapping() : " & ex.Message, 3)
+            m_log.WriteEntry("PRIVETEC04: Stammdaten.Transform_PnrMapping() : " & ex.Message, gSeverityCodes.Error)
         Finally
             ds = Nothing
             dap = Nothing
@@ -787,7 +787,7 @@ Public Class Stammdaten
             End If
         Catch ex As Exception
             s_nradr00 = "0"
-            m_log.WriteEntry("PRIVETEC04: Stammdaten.Get_BL_Adresse() : " & ex.Message, 3)
+            m_log.WriteEntry("PRIVETEC04: Stammdaten.Get_BL_Adresse() : " & ex.Message, gSeverityCodes.Error)
         Finally
             ds = Nothing
             dap = Nothing
@@ -968,7 +968,7 @@ Public Class Stammdaten
 
 
         Catch ex As Exception
-            m_log.WriteEntry("PRIVETEC04: Fehler bei Transformation: " & ex.Message, 3)
+            m_log.WriteEntry("PRIVETEC04: Fehler bei Transformation: " & ex.Message, gSeverityCodes.Error)
             ret = False
         End Try
 
