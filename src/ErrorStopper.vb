@@ -12,15 +12,13 @@ Public Class ErrorStopper
 	''' </summary>
 	Public Function insert() As Boolean
 		Dim sinsert As Boolean = True
-		Dim ddate As Date = New Date
 		Dim i As Integer
-		Dim dnow As Date
-		ddate = Now
-		myStack.Add(ddate)
+		Dim oldest As Date
+		myStack.Add(Now)
 		i = myStack.Count
 		While i > 0
-			dnow = myStack.Item(0)
-			If DateAdd(DateInterval.Second, nb_seconds, dnow) < Now Then
+			oldest = myStack.Item(0)
+			If DateAdd(DateInterval.Second, nb_seconds, oldest) < Now Then
 				myStack.RemoveAt(0)
 			End If
 			i = i - 1
