@@ -21,7 +21,6 @@ Module DBHandling
     Function Init(ByRef rs As Stammdaten) As Boolean
 
         Dim db As DB_Connection
-        Dim bReturn As Boolean = True
 
         'Kopie bisheriger Datensatz
         Try
@@ -37,8 +36,7 @@ Module DBHandling
         db = New DB_Connection
 
 
-        ' Always True.
-        Return bReturn
+        Return True
 
     End Function
 
@@ -2610,8 +2608,6 @@ Module DBHandling
         Dim strMinute As String
         ' Two digits.
         Dim strSecond As String
-        ' Holds the requested format.
-        Dim strMyFormat As String
 
         ' A one-digit month becomes two digits.
         If Len(strMonth) = 1 Then
@@ -2647,15 +2643,14 @@ Module DBHandling
         End If
 
         ' Only "1", "2" and "3" produce a result.
-        strMyFormat = sFormat
         ' "1" is the format for the partner table.
-        If strMyFormat = "1" Then
+        If sFormat = "1" Then
             ' Format "1" is the one stored in TSMUT00 of the partner table.
             strReturn = CStr(Year(Now)) & "-" & strMonth & "-" & strDay & "-" & strHour & "." & strMinute & "." & strSecond & ".000000"
-        ElseIf strMyFormat = "2" Then
+        ElseIf sFormat = "2" Then
             ' Format "2" is the one stored in TSMUT00 of the other tables.
             strReturn = strDay & "." & strMonth & "." & CStr(Year(Now)) & " " & strHour & ":" & strMinute & ":" & strSecond
-        ElseIf strMyFormat = "3" Then
+        ElseIf sFormat = "3" Then
             ' Format "3", date only, is the one stored in DMERF00 when a row is first created.
             strReturn = strDay & "." & strMonth & "." & CStr(Year(Now))
         End If

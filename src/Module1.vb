@@ -75,7 +75,6 @@ Sub Main()
         Dim fi As IO.FileInfo
         Dim myFiles As IO.FileInfo()
         Dim baseFileName As String
-		Dim valid As Boolean
 		
         ' Mono raises the watcher's events on several threads at once; one file event, or the
         ' startup scan, is handled at a time, so that two never import the same files side by side.
@@ -102,8 +101,7 @@ Sub Main()
 
                 ' .err stays when parsing or the import fails.
                 If XMLtoObj(eingabe) Then
-					valid = DBImport()
-					If valid Then
+					If DBImport() Then
 						ct = ".xml"
 					Else
 						ct = ".err"
@@ -139,7 +137,6 @@ Private Sub Files_Abfackeln()
         Dim fi As IO.FileInfo
         Dim myFiles As IO.FileInfo()
         Dim baseFileName As String
-		Dim valid As Boolean
 
         SyncLock fileEventLock
         Try
@@ -159,8 +156,7 @@ Private Sub Files_Abfackeln()
 
                 If XMLtoObj(eingabe) Then
 
-                    valid = DBImport()
-                    If valid Then
+                    If DBImport() Then
                         ct = ".xml"
                     Else
                         ct = ".err"
@@ -190,7 +186,7 @@ Private Sub Files_Abfackeln()
 		'erst mal initialisieren
 		DBImport = DBHandling.Init(XMLHandling.Stamm1)
 		If DBImport Then
-			DBImport = CBool(XMLHandling.Stamm1.Transform())
+			DBImport = XMLHandling.Stamm1.Transform()
 		End If
 		' A section is written only if the parsed XML has it; a missing section keeps the current
 		' result.

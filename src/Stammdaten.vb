@@ -136,7 +136,7 @@ Public Class Stammdaten
 
         Public __nrpar00 As String
         Public __SAREC00 As String
-        Public __NachnameUngekuerzt
+        Public __NachnameUngekuerzt As String
         Public _objektNr, _BENAM01, _BENAM02, _BENAM03, _BENNM01, _BENNM02 As String
 
         Public Sub New()
@@ -283,7 +283,6 @@ Public Class Stammdaten
 
     Public Function fill(ByRef doc As XmlDocument) As Boolean
 
-        Dim OK As Boolean = True
         _doc = doc
 
         'Teste ob Daten vorhanden
@@ -532,7 +531,7 @@ Public Class Stammdaten
 
         End If
 
-        Return OK
+        Return True
     End Function
 
     Private Function ReadSingleNode(ByVal NodeNameXML As String) As String
@@ -933,7 +932,7 @@ Public Class Stammdaten
 
     End Sub
 
-    Public Function Transform()
+    Public Function Transform() As Boolean
         Dim ret As Boolean = True
 
         Try
